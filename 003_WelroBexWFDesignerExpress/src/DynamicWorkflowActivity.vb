@@ -1,0 +1,6 @@
+''' <summary>
+''' This class declares no members, base type or designer registration.
+''' </summary>
+Public Class DynamicWorkflowActivity
+
+End Class

@@ -1,7 +1,7 @@
 Imports System.Activities
 Imports System.Activities.Tracking
 
-Class Application
+Partial Class Application
 
 End Class
 

@@ -14,7 +14,7 @@ Imports System.Activities.Validation
 Imports System.Activities.XamlIntegration
 Imports System.Activities.Presentation.Debug
 Imports Microsoft.Win32
-Imports Microsoft.Windows.Controls.Ribbon
+Imports System.Windows.Controls.Ribbon
 Imports System.Threading
 Imports System.Windows
 Imports System.Windows.Controls
@@ -26,7 +26,7 @@ Imports System.Xaml
 Imports System.Text
 
 Public Class MainWindow
-    Inherits Microsoft.Windows.Controls.Ribbon.RibbonWindow
+    Inherits System.Windows.Controls.Ribbon.RibbonWindow
 
     ''' <summary>
     ''' 全てを表す指定子

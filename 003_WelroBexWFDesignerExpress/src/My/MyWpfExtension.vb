@@ -142,3 +142,17 @@ Namespace My
     End Module
 
 End Namespace
+
+Partial Class Application
+    Inherits Global.System.Windows.Application
+
+    ''' <summary>
+    ''' Returns information about the application's assembly, such as its title.
+    ''' </summary>
+    Friend ReadOnly Property Info() As Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo
+        <Global.System.Diagnostics.DebuggerHidden()> _
+        Get
+            Return New Global.Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(Global.System.Reflection.Assembly.GetExecutingAssembly())
+        End Get
+    End Property
+End Class

@@ -67,13 +67,14 @@ Namespace System.Activities
 
         ''' <summary>
         ''' Returns at once; the workflow runs through SynchronizationContext when one is set,
-        ''' else on a pool thread.
+        ''' else on a thread of its own.
         ''' </summary>
         Public Sub Run()
             If SynchronizationContext IsNot Nothing Then
                 SynchronizationContext.Post(AddressOf Execute, Nothing)
             Else
-                ThreadPool.QueueUserWorkItem(AddressOf Execute)
+                Dim worker As New Thread(AddressOf Execute) With {.IsBackground = True}
+                worker.Start()
             End If
         End Sub
 

@@ -21,15 +21,23 @@ Public Class TraceReceiverTests
     Public Sub TheHostOpensAndClosesAndDisposeMayBeCalledTwice()
         Dim receiver As New TraceReceiver()
         receiver.OpenService()
+        WaitForListener()
         receiver.CloseService()
         receiver.CloseService()
 
-        ' The pipe address is free again for the next receiver.
         Dim nextReceiver As New TraceReceiver()
         nextReceiver.OpenService()
+        WaitForListener()
         nextReceiver.Dispose()
         nextReceiver.Dispose()
-        receiver.Dispose()
+    End Sub
+
+    ''' <summary>
+    ''' Mono's pipe host, closed before its listener waits for a sender, waits out its one-minute
+    ''' close timeout.
+    ''' </summary>
+    Private Shared Sub WaitForListener()
+        Threading.Thread.Sleep(500)
     End Sub
 
     <Fact>

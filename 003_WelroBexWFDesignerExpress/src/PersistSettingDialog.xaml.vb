@@ -84,13 +84,13 @@ Public Class PersistSettingDialog
         With My.Settings
             .PersistInstance = Me.txtServerName.Text.Trim
             .PersistCatalog = Me.txtDatabaseName.Text.Trim
-            .UsePersist = Me.rdoAuthWindows.IsChecked
+            .PersistUseWindowsAuth = Me.rdoAuthWindows.IsChecked
             If Me.rdoAuthWindows.IsChecked Then
-                .UsePersist = True
+                .PersistUseWindowsAuth = True
                 .PersistAccount = ""
                 .PersistPassword = ""
             Else
-                .UsePersist = False
+                .PersistUseWindowsAuth = False
                 .PersistAccount = Me.txtAccount.Text.Trim
                 .PersistPassword = Me.ptxtPassword.Password
             End If

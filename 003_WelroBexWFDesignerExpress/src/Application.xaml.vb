@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The startup window comes from StartupUri in Application.xaml.
 ''' </summary>
-Public Class Application
+Partial Public Class Application
 
 End Class

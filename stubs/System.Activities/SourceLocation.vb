@@ -1,16 +1,11 @@
 ' Plain stand-in for the WF4 runtime (System.Activities), for running on Mono only:
-' where an activity stands in its workflow file.
+' where an activity stands in its workflow file; no caller here reads it back.
 Namespace System.Activities.Debugger
 
     Public Class SourceLocation
 
         Public Sub New(fileName As String, line As Integer)
-            Me.FileName = fileName
-            StartLine = line
         End Sub
-
-        Public ReadOnly Property FileName As String
-        Public ReadOnly Property StartLine As Integer
 
     End Class
 

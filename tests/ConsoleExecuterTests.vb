@@ -46,6 +46,13 @@ Public Class ConsoleExecuterTests
     End Sub
 
     <Fact>
+    Public Sub RunsAWorkflowWhoseRootIsAnActivityAndIgnoresItsArguments()
+        Dim result = Run("/wfile:" & Data("Plain.xaml"), "/name:Taro")
+        Assert.Equal("plain one" & vbLf & "plain two" & vbLf, result.Item1)
+        Assert.Equal(1, result.Item2)
+    End Sub
+
+    <Fact>
     Public Sub WithoutArgumentsDoesNothing()
         Dim result = Run()
         Assert.Equal("", result.Item1)

@@ -46,7 +46,7 @@ Namespace System.Activities.XamlIntegration
             End If
             Dim activity As Activity = DirectCast(Activator.CreateInstance(activityType), Activity)
 
-            For Each attribute As XAttribute In element.Attributes().Where(Function(a) a.Name.Namespace = XNamespace.None)
+            For Each attribute As XAttribute In element.Attributes().Where(Function(a) a.Name.Namespace = XNamespace.None AndAlso Not a.IsNamespaceDeclaration)
                 Dim member = activityType.GetProperty(attribute.Name.LocalName)
                 If member Is Nothing OrElse Not member.CanWrite Then
                     Throw New XamlObjectWriterException("Cannot set unknown member '" & activityType.Name & "." & attribute.Name.LocalName & "'.")

@@ -219,6 +219,7 @@ Public Class MainWindow
         ' Registration must happen before any WorkflowDesigner is created. OnInitialized runs
         ' before Loaded, where the first designer is built.
         m.Register()
+        RegisterCustomActivities()
 
         'アイコンリソース追加
         '※ワークフローをただデザイン表示するだけならば不要
@@ -463,6 +464,20 @@ Public Class MainWindow
         With tb.Categories(tb.Categories.Count - 1)
             .Add(CreateToolboxItemWrapper(GetType(System.Activities.Statements.Interop), "Interop"))
         End With
+
+        LoadCustomActivities(tb)
+    End Sub
+
+    ''' <summary>
+    ''' 独自アクティビティのメタデータを登録する(実装のないプログラムでは何もしない)
+    ''' </summary>
+    Partial Private Sub RegisterCustomActivities()
+    End Sub
+
+    ''' <summary>
+    ''' 独自アクティビティをToolboxに設定する(実装のないプログラムでは何もしない)
+    ''' </summary>
+    Partial Private Sub LoadCustomActivities(tb As ToolboxControl)
     End Sub
 
     ''' <summary>

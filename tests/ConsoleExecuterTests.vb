@@ -32,38 +32,38 @@ Public Class ConsoleExecuterTests
     End Function
 
     <Fact>
-    Public Sub RunsTheSampleWithItsArgumentAndReturnsOneWhenItCompletes()
+    Public Sub RunsTheSampleWithItsArgumentAndReturnsZeroWhenItCompletes()
         Dim result = Run("/wfile:" & Data("Hello.xaml"), "/name:Taro")
         Assert.Equal("Hello from the workflow." & vbLf & "Taro" & vbLf, result.Item1)
-        Assert.Equal(1, result.Item2)
+        Assert.Equal(0, result.Item2)
     End Sub
 
     <Fact>
     Public Sub AcceptsTheDashSpellingOfEveryArgumentAndIgnoresUndeclaredOnes()
-        Dim result = Run("-WFile:" & Data("Hello.xaml"), "-name:Hanako", "/other:1")
+        Dim result = Run("-WFile:" & Data("Hello.xaml"), "/names:1", "-name:Hanako", "/other:1")
         Assert.Equal("Hello from the workflow." & vbLf & "Hanako" & vbLf, result.Item1)
-        Assert.Equal(1, result.Item2)
+        Assert.Equal(0, result.Item2)
     End Sub
 
     <Fact>
     Public Sub RunsAWorkflowWhoseRootIsAnActivityAndIgnoresItsArguments()
         Dim result = Run("/wfile:" & Data("Plain.xaml"), "/name:Taro")
         Assert.Equal("plain one" & vbLf & "plain two" & vbLf, result.Item1)
-        Assert.Equal(1, result.Item2)
+        Assert.Equal(0, result.Item2)
     End Sub
 
     <Fact>
     Public Sub WithoutArgumentsDoesNothing()
         Dim result = Run()
         Assert.Equal("", result.Item1)
-        Assert.Equal(0, result.Item2)
+        Assert.Equal(1, result.Item2)
     End Sub
 
     <Fact>
     Public Sub SaysSoWhenTheFileIsMissing()
         Dim result = Run("/wfile:" & Data("Missing.xaml"))
         Assert.Equal("実行対象となるファイル名が指定されていないか、指定したファイルが不正です。" & vbLf, result.Item1)
-        Assert.Equal(0, result.Item2)
+        Assert.Equal(1, result.Item2)
     End Sub
 
     <Fact>
@@ -71,7 +71,7 @@ Public Class ConsoleExecuterTests
         Dim result = Run("/wfile:" & Data("Unknown.xaml"))
         Assert.Contains("NoSuchActivity", result.Item1)
         Assert.EndsWith("ワークフローの読取中にエラーが発生しました。" & vbLf, result.Item1)
-        Assert.Equal(0, result.Item2)
+        Assert.Equal(1, result.Item2)
     End Sub
 
     <Fact>

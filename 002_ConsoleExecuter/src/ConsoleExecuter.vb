@@ -6,7 +6,7 @@ Module ConsoleExecuter
     Function Main(args As String()) As Integer
 
         If args Is Nothing OrElse args.Length <= 0 Then
-            Return 0
+            Return 1
         End If
 
         ' 引数を置換する
@@ -18,7 +18,7 @@ Module ConsoleExecuter
         ' チェック
         If CheckWorkflowFile(wfName) = False Then
             Console.WriteLine("実行対象となるファイル名が指定されていないか、指定したファイルが不正です。")
-            Return 0
+            Return 1
         End If
 
         ' ワークフローを取り出す
@@ -52,17 +52,19 @@ Module ConsoleExecuter
 
         Catch ex As Exception
             Console.WriteLine(ex.Message)
+            wf = Nothing
         End Try
 
-        ' wf stays Nothing only when Load threw. An error while collecting arguments still runs
-        ' the workflow with the arguments gathered so far.
+        ' wf is Nothing when Load threw or the arguments could not be collected, for example when
+        ' one name is given twice.
         If wf Is Nothing Then
             Console.WriteLine("ワークフローの読取中にエラーが発生しました。")
-            Return 0
+            Return 1
         End If
 
         ' ワークフローを実行する
-        Dim result As Integer = 0
+        Dim result As Integer = 1
+        Dim failed As Boolean = False
         Dim are As System.Threading.AutoResetEvent
         ' Main blocks on this event until the workflow finishes, because WorkflowApplication runs
         ' asynchronously.
@@ -82,13 +84,15 @@ Module ConsoleExecuter
 
             ' イベントのセット
             wfa.Completed = (Sub(e) are.Set())
-            ' The event is also set on abort, so 1 is returned whenever the wait ends.
+            ' The event is also set on abort; an abort or an unhandled exception makes the run fail.
             wfa.Aborted = Sub(e)
                               Console.WriteLine(e.Reason)
+                              failed = True
                               are.Set()
                           End Sub
             wfa.OnUnhandledException = Function(c)
                                            Console.WriteLine(c.UnhandledException)
+                                           failed = True
                                            Return UnhandledExceptionAction.Terminate
                                        End Function
 
@@ -99,7 +103,7 @@ Module ConsoleExecuter
             are.WaitOne()
 
             ' 正常終了
-            result = 1
+            If Not failed Then result = 0
 
         Catch ex As Exception
             Console.WriteLine(ex.Message)
@@ -179,9 +183,9 @@ Module ConsoleExecuter
     ''' <returns>コマンドライン引数の値</returns>
     Private Function GetArgumentValue(ByVal args As String(), ByVal argsName As String) As Object
 
-        ' This is a prefix match, so for name "a" the argument "/ab:1" also matches, and the first
-        ' match in argument order wins.
-        Dim funcReplaceArgsName = (Function(x) x.StartsWith("/" + argsName))
+        ' The name must be followed by ":", so for name "a" the argument "/ab:1" does not match. The
+        ' first match in argument order wins.
+        Dim funcReplaceArgsName = (Function(x) x.StartsWith("/" + argsName + ":"))
 
         Dim listles = (From x In args Where funcReplaceArgsName(x) _
                            Select x.Replace("/" + argsName + ":", ""))

@@ -9,18 +9,18 @@ Module Module1
 
             If Not File.Exists(workflowPath) Then
                 Console.WriteLine("実行対象となるファイルが存在しません。")
-                Return 0
+                Return 1
             End If
 
-            '終了コードとして 0 を設定。
-            Dim errorState = 0
+            '終了コードとして 1 を設定。
+            Dim errorState = 1
             Try
                 Dim workflow As Activity = ActivityXamlServices.Load(workflowPath)
                 WorkflowInvoker.Invoke(workflow)
 
-                ' Reached only when loading and running both return without throwing, so 1 means
-                ' success, the reverse of the usual exit-code convention.
-                errorState = 1
+                ' Reached only when loading and running both return without throwing, so 0 means
+                ' success.
+                errorState = 0
             Catch e As Exception
                 Console.WriteLine(e.Message)
 
@@ -29,8 +29,8 @@ Module Module1
             Return errorState
         End If
 
-        ' No path argument also gives 0, the same as failure.
-        Return 0
+        ' No path argument also gives 1, the same as failure.
+        Return 1
     End Function
 
 End Module

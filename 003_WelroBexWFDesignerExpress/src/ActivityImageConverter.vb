@@ -32,6 +32,7 @@ Public Class ActivityImageConverter
         ElseIf vbValue Is Nothing = False Then
             filename = vbValue.ExpressionText
         End If
+        If String.IsNullOrWhiteSpace(filename) Then Return Nothing
         ' A relative path is resolved against the current directory.
         filename = Path.GetFullPath(filename)
         If File.Exists(filename) = False Then Return Nothing
@@ -46,9 +47,9 @@ Public Class ActivityImageConverter
     End Function
 
     Public Function ConvertBack(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.ConvertBack
-        ' The entered text becomes VB expression source, not a literal string.
-        Dim vvbValue = New VisualBasicValue(Of String)(value.ToString())
-        Dim exprData = New InArgument(Of String)(vvbValue)
+        ' The entered text is stored as a literal string, not as VB expression source.
+        Dim litValue = New Literal(Of String)(value.ToString())
+        Dim exprData = New InArgument(Of String)(litValue)
 
         Return exprData
     End Function

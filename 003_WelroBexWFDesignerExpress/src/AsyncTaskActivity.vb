@@ -38,8 +38,8 @@ Public Class AsyncTaskActivity
             , state _
         )
 
-        'Sets up the completion callback. We get most of the completion work done in here so that
-        'EndExecute() is essentially a no-op.
+        'Sets up the completion callback. EndExecute() then only rethrows an exception of the
+        'child workflow.
         result.ContinueWith(Sub(t) callback(t))
 
         'Return result.
@@ -51,7 +51,8 @@ Public Class AsyncTaskActivity
     ''' workflow.
     ''' </summary>
     Protected Overrides Sub EndExecute(context As AsyncCodeActivityContext, result As IAsyncResult)
-        'No op.
+        Dim t As Task = DirectCast(result, Task)
+        If t.IsFaulted Then Throw t.Exception.InnerException
     End Sub
 
     ''' <summary>

@@ -13,7 +13,7 @@ Imports System.ComponentModel
 ''' This is a CodeActivity with an empty Execute, so the steps held in Body are never scheduled.
 ''' That is how the container disables them.
 ''' </summary>
-<ContentProperty("BODY")> _
+<ContentProperty("Body")> _
 Public Class CommentOutActivity
     Inherits CodeActivity
     Implements IRegisterMetadata

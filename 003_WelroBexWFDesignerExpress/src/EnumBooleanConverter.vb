@@ -38,12 +38,12 @@ Public Class EnumBooleanConverter
         Dim isChecked As Boolean = CBool(value)
         Dim parameterString As String = parameter.ToString()
 
-        ' Only the checked button writes its member back; an unchecked one returns Nothing.
+        ' Only the checked button writes its member back; an unchecked one leaves the source as it is.
         If isChecked Then
             Return [Enum].Parse(targetType, parameterString)
         End If
 
-        Return Nothing
+        Return Binding.DoNothing
     End Function
 
 End Class

@@ -678,11 +678,11 @@ Public Class MainWindow
 
                 designer.Save(sfdialog.FileName)
 
-            Catch ex As Exception
-            Finally
                 '保存後にファイルを再度読み込む
                 CreateNewDesigner(sfdialog.FileName)
-
+            Catch ex As Exception
+                MessageBox.Show(ex.Message, My.Application.Info.Title, MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            Finally
                 Me.Cursor = Cursors.Arrow
             End Try
         End If
@@ -785,8 +785,13 @@ Public Class MainWindow
             _tmpFileList.Add(fName)
             _executingFilename = fName
         Catch nex As NullReferenceException
+            MessageBox.Show(nex.Message, My.Application.Info.Title, MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            Me.Cursor = Cursors.Arrow
+            Executing = False
+            Exit Sub
         Catch ex As Exception
             MessageBox.Show(ex.Message, My.Application.Info.Title, MessageBoxButton.OK, MessageBoxImage.Exclamation)
+            Me.Cursor = Cursors.Arrow
             Executing = False
             Exit Sub
         End Try
@@ -809,6 +814,7 @@ Public Class MainWindow
             ' argument. That process runs on its own, so no completion callback clears Executing;
             ' it is reset at once.
             System.Diagnostics.Process.Start("ConsoleExecuter.exe", "/wfile:" & """" & fName & """")
+            Me.Cursor = Cursors.Arrow
             Executing = False
 
             Exit Sub
@@ -952,7 +958,7 @@ Public Class MainWindow
     ''' <param name="e"></param>
     ''' <returns>UnhandledExceptionAction</returns>
     ''' <remarks></remarks>
-    Private Function OnUnhandledException(e As System.Activities.WorkflowApplicationUnhandledExceptionEventArgs) As Object
+    Private Function OnUnhandledException(e As System.Activities.WorkflowApplicationUnhandledExceptionEventArgs) As UnhandledExceptionAction
 
         PlayVoice(WorkflowEventEnum.UnHandledException)
 
@@ -979,7 +985,7 @@ Public Class MainWindow
             Me.Dispatcher.BeginInvoke(New Action(Of Boolean)(AddressOf SetExecutingProperty), False)
         End If
 
-        Return e
+        Return UnhandledExceptionAction.Terminate
 
     End Function
 

@@ -38,7 +38,8 @@ Public Class EnumBooleanConverter
         Dim isChecked As Boolean = CBool(value)
         Dim parameterString As String = parameter.ToString()
 
-        ' Only the checked button writes its member back; an unchecked one leaves the source as it is.
+        ' Only the checked button writes its member back; an unchecked one leaves the source as it
+        ' is.
         If isChecked Then
             Return [Enum].Parse(targetType, parameterString)
         End If

@@ -129,13 +129,13 @@ Module ConsoleExecuter
 
         ' "/wfile"を含む引数を全て取り出し，文頭から順に見ていく
         ' 見つかった場合，取り上げられた文字列を返す
-        Dim listles = (From x In args Where x.StartsWith("/wfile:")
+        Dim matches = (From x In args Where x.StartsWith("/wfile:")
                        Select x.Replace("/wfile:", ""))
 
         ' A Nothing from FirstOrDefault compares equal to "", so with no /wfile argument the
         ' result stays "".
-        If listles IsNot Nothing AndAlso listles.FirstOrDefault <> "" Then
-            result = listles.First
+        If matches IsNot Nothing AndAlso matches.FirstOrDefault <> "" Then
+            result = matches.First
         End If
 
         Return result
@@ -185,13 +185,13 @@ Module ConsoleExecuter
 
         ' The name must be followed by ":", so for name "a" the argument "/ab:1" does not match. The
         ' first match in argument order wins.
-        Dim funcReplaceArgsName = (Function(x) x.StartsWith("/" + argsName + ":"))
+        Dim funcMatchArgsName = (Function(x) x.StartsWith("/" + argsName + ":"))
 
-        Dim listles = (From x In args Where funcReplaceArgsName(x) _
+        Dim matches = (From x In args Where funcMatchArgsName(x) _
                            Select x.Replace("/" + argsName + ":", ""))
 
         ' A match always exists here, because argName came from the same args.
-        Return listles.First
+        Return matches.First
 
     End Function
 
@@ -208,10 +208,10 @@ Module ConsoleExecuter
 
         ' Replace removes every slash, including any inside values, so "/p:a/b" yields key "p" and
         ' value "ab".
-        Dim listles = (From x In args Where x.StartsWith("/") _
+        Dim matches = (From x In args Where x.StartsWith("/") _
                            Select x.Replace("/", ""))
 
-        For Each arg As String In listles
+        For Each arg As String In matches
 
             ' 「:」を含まない要素は無視
             If arg.Contains(":") = False Then
@@ -253,13 +253,12 @@ Module ConsoleExecuter
     ''' <returns>ワークフローの検査結果</returns>
     Private Function CheckWorkflowFile(ByVal filename As String) As Boolean
 
-        ' 0 and 1 convert to False and True on return.
-        Dim result As Integer
+        Dim result As Boolean
 
         If filename.Trim = "" OrElse IO.File.Exists(filename) = False Then
-            result = 0
+            result = False
         Else
-            result = 1
+            result = True
         End If
 
         Return result

@@ -146,12 +146,12 @@ Public Class TraceReceiver
     Public Function GetIdActivityMap() As Dictionary(Of String, System.Activities.Activity)
         ' Built fresh on each call. An empty SrcDict gives an empty map; two keys sharing an Id
         ' throw ArgumentException.
-        Dim renew As New Dictionary(Of String, System.Activities.Activity)()
+        Dim idMap As New Dictionary(Of String, System.Activities.Activity)()
 
         For Each key In SrcDict.Keys
-            renew.Add(key.Id, key)
+            idMap.Add(key.Id, key)
         Next
-        Return renew
+        Return idMap
     End Function
 
     ''' <summary>

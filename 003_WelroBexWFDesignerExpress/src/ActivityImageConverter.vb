@@ -18,7 +18,6 @@ Public Class ActivityImageConverter
     Public Function Convert(value As Object, targetType As Type, parameter As Object, culture As CultureInfo) As Object Implements IValueConverter.Convert
 
         If TypeOf value Is ModelItem = False Then Return Nothing
-        Dim imageBrush As DrawingBrush = Nothing
         Dim itemArg = TryCast(TryCast(value, ModelItem).GetCurrentValue(), System.Activities.InArgument(Of String))
         If itemArg Is Nothing = True Then Return Nothing
         Dim argv As Activity(Of String) = itemArg.Expression

@@ -22,7 +22,7 @@ Public Class PersistSettingDialog
 
     End Sub
 
-    Private Sub ExeucteTestConnect(ByVal sender As System.Object, _
+    Private Sub ExecuteTestConnect(ByVal sender As System.Object, _
                                    ByVal e As System.Windows.RoutedEventArgs _
                                    )
         Dim sb As New SqlConnectionStringBuilder

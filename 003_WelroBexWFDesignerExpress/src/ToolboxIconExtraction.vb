@@ -198,11 +198,8 @@ Public Class ToolboxItemConverter
             Return Nothing
         End If
 
-        Dim iconResource As DrawingBrush = Nothing
         Dim resourceName = ToolboxIconExtraction.GetResourceName(value.ToString)
-        iconResource = TryCast(ToolboxIconExtraction.ExtractIconResource(resourceName), DrawingBrush)
-
-        Return iconResource
+        Return TryCast(ToolboxIconExtraction.ExtractIconResource(resourceName), DrawingBrush)
     End Function
 
     Public Function ConvertBack(ByVal value As Object, ByVal targetType As System.Type, ByVal parameter As Object, ByVal culture As System.Globalization.CultureInfo) As Object Implements System.Windows.Data.IValueConverter.ConvertBack

@@ -56,7 +56,7 @@ Public Class ZipCompressActivity
 
     Private Function CompressFile(ByVal archive As String, ByVal target As String) As Boolean
 
-        Dim _CompressResult As Boolean = False
+        Dim compressResult As Boolean = False
 
         ' An existing archive is reused, and the target is added alongside the entries it
         ' already holds.
@@ -90,7 +90,7 @@ Public Class ZipCompressActivity
 
             ' This is reached only after the count grows. Any exception before this leaves the
             ' result False.
-            _CompressResult = True
+            compressResult = True
         Catch ex As Exception
 
         Finally
@@ -101,7 +101,7 @@ Public Class ZipCompressActivity
 
         End Try
 
-        Return _CompressResult
+        Return compressResult
 
     End Function
 

@@ -21,7 +21,7 @@ Public Class TrackingEventArgs
 
     Public Property Activity As Activity
 
-    Public Sub TracjingEventArgs(ByVal trackingRecord As TrackingRecord, ByVal timeout As TimeSpan, ByVal activity As Activity)
+    Public Sub TrackingEventArgs(ByVal trackingRecord As TrackingRecord, ByVal timeout As TimeSpan, ByVal activity As Activity)
 
         Me.Record = trackingRecord
         Me.Timeout = timeout

@@ -502,9 +502,7 @@ Public Class MainWindow
                 End If
             End If
         End If
-        Dim wp As ToolboxItemWrapper = Nothing
-        wp = New ToolboxItemWrapper(targetType, dispName)
-        Return wp
+        Return New ToolboxItemWrapper(targetType, dispName)
 
     End Function
 
@@ -631,7 +629,7 @@ Public Class MainWindow
 
     End Sub
 
-#Region "Ribon UI定義"
+#Region "Ribbon UI定義"
     ''' <summary>
     ''' アプリケーションの終了
     ''' </summary>
@@ -727,7 +725,7 @@ Public Class MainWindow
         If selectedItemName = mnuNewSequence.Name OrElse selectedItemName = mniNewSequence.Name Then
             '特になしシーケンシャル　
             _createType = enmCreateType.Sequential
-        ElseIf selectedItemName = mnuNewFlwochart.Name OrElse selectedItemName = mniNewFlowchart.Name Then
+        ElseIf selectedItemName = mnuNewFlowchart.Name OrElse selectedItemName = mniNewFlowchart.Name Then
             'フローチャート
             _createType = enmCreateType.Flowchart
         ElseIf selectedItemName = mnuNewStatemachine.Name OrElse selectedItemName = mniNewStateMachine.Name Then
@@ -821,17 +819,17 @@ Public Class MainWindow
         End If
 
         'このデザイナー上で実行する
-        Dim targetAcitity As Activity = ActivityXamlServices.Load(fName)
+        Dim targetActivity As Activity = ActivityXamlServices.Load(fName)
         Try
             ' The cursor is reset before Run because the run does not block this method.
             Me.Cursor = Cursors.Arrow
 
             ' インストルメントする
             'Activity自体をインストルメントする場合は、実行前にこれを呼び出しておく
-            WorkflowInspectionServices.CacheMetadata(targetAcitity)
+            WorkflowInspectionServices.CacheMetadata(targetActivity)
 
             'ソースコード位置情報を取得するためのデータを作成する
-            _srcDict = GetSourceLocationMap(targetAcitity)
+            _srcDict = GetSourceLocationMap(targetActivity)
 
             'アクティビティIDきーの情報
             _activityIdDict = GetIdActivityMap()
@@ -843,7 +841,7 @@ Public Class MainWindow
             AddHandler customTracker.TrackingRecordReceived, AddressOf OnTrackingRecordReceived
 
             '実行準備する
-            _wfApps = New WorkflowApplication(targetAcitity)
+            _wfApps = New WorkflowApplication(targetActivity)
             ' Captured on the UI thread, so workflow callbacks are posted to the window's context.
             ' The CheckAccess branches in the handlers cover any call that still arrives on
             ' another thread.
@@ -854,7 +852,7 @@ Public Class MainWindow
 
             'イベント設定
             _wfApps.Completed = AddressOf Completed
-            _wfApps.Aborted = AddressOf Aboted
+            _wfApps.Aborted = AddressOf Aborted
             _wfApps.OnUnhandledException = AddressOf OnUnhandledException
             _wfApps.PersistableIdle = AddressOf PersistableIdle
 
@@ -933,7 +931,7 @@ Public Class MainWindow
     ''' </summary>
     ''' <param name="e"></param>
     ''' <remarks></remarks>
-    Private Sub Aboted(e As System.Activities.WorkflowApplicationAbortedEventArgs)
+    Private Sub Aborted(e As System.Activities.WorkflowApplicationAbortedEventArgs)
 
         PlayVoice(WorkflowEventEnum.Abort)
 
@@ -1089,11 +1087,11 @@ Public Class MainWindow
     Private Sub traceTextBoxSelectionChanged(sender As Object, e As RoutedEventArgs)
 
         Dim txtLine As String = _traceTextBox.Text
-        Dim e1 As Integer = 0
+        Dim lineIndex As Integer = 0
 
         For i As Integer = 0 To txtLine.Length - 1
             If txtLine(i) = ControlChars.Lf Then
-                e1 += 1
+                lineIndex += 1
             End If
             If _traceTextBox.SelectionStart <= i Then
                 Exit For
@@ -1169,7 +1167,7 @@ Public Class MainWindow
     ''' <remarks></remarks>
     Private Function CreateTrackingProfile() As TrackingProfile
         Dim tProfile As New TrackingProfile With {.Name = "CustomTrackingProfile"}
-        Dim cq As New CustomTrackingQuery With {.Name = "*", .ActivityName = "*"}
+        Dim cq As New CustomTrackingQuery With {.Name = all, .ActivityName = all}
 
         tProfile.Queries.Add(cq)
 
@@ -1196,8 +1194,8 @@ Public Class MainWindow
         Dim aq As New ActivityStateQuery
         With aq
             .States.Add("Closed")
-            .Variables.Add("*")
-            .Arguments.Add("*")
+            .Variables.Add(all)
+            .Arguments.Add(all)
         End With
 
         '全てのActivityの状態をトラッキング
@@ -1205,11 +1203,11 @@ Public Class MainWindow
         ' Every state of every activity is tracked, so one activity usually yields at least an
         ' Executing and a Closed record, each paused separately. At the default 500 ms, one
         ' activity takes about 1 second to pass.
-        Dim aq2 As New ActivityStateQuery With {.ActivityName = "*"}
+        Dim aq2 As New ActivityStateQuery With {.ActivityName = all}
 
         With aq2
-            .States.Add("*")
-            .Variables.Add("*")
+            .States.Add(all)
+            .Variables.Add(all)
         End With
         tProfile.Queries.Add(aq2)
 
@@ -1231,10 +1229,10 @@ Public Class MainWindow
 
         Dim loadedFile As WorkflowFileItem = TryCast(designer.Context.Items.GetValue(GetType(WorkflowFileItem)), WorkflowFileItem)
         Dim designerActivity As Activity = GetDebugActivity()
-        Dim runnnableActivity As Activity = GetRuntimeActivity(root)
+        Dim runnableActivity As Activity = GetRuntimeActivity(root)
 
         'オブジェクトの型を、指定アクティビティに置き換える ※未だによくわからないが…
-        System.Activities.Debugger.SourceLocationProvider.CollectMapping(runnnableActivity, designerActivity, ret, loadedFile.LoadedFile)
+        System.Activities.Debugger.SourceLocationProvider.CollectMapping(runnableActivity, designerActivity, ret, loadedFile.LoadedFile)
         ' Maps the designer tree onto itself. The debugger view needs this so a location set as
         ' CurrentLocation resolves to a designer item it can highlight.
         System.Activities.Debugger.SourceLocationProvider.CollectMapping(designerActivity, designerActivity, mappedMap, loadedFile.LoadedFile)
@@ -1293,12 +1291,12 @@ Public Class MainWindow
     Private Function GetRuntimeActivity(root As Activity) As Activity
         Dim activityList As IEnumerable(Of Activity) = WorkflowInspectionServices.GetActivities(root)
 
-        Dim enumrator As IEnumerator(Of Activity) = activityList.GetEnumerator()
+        Dim enumerator As IEnumerator(Of Activity) = activityList.GetEnumerator()
         ' Only the first activity enumerated under the loaded root is used, as the body that lines
         ' up with the designer root.
-        enumrator.MoveNext() '1個目(Workflow見えてる)
+        enumerator.MoveNext() '1個目(Workflow見えてる)
 
-        Return enumrator.Current
+        Return enumerator.Current
     End Function
 
 
